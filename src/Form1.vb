@@ -1,0 +1,253 @@
+Imports System.IO
+
+Public Class Form1
+    Dim gGetHtmlTime As Date = Now
+    Dim loOldGetHTMLTime As Date = Now
+    Dim loOldGetTime
+    Dim gキャッシュ対策時間 = "?dummy=" & Format(Now, "yyyyMMddhhmmss")
+
+    Dim gStepNo1_0 As String = CStr(0)
+    Dim gStepEvent1_1() As String, gStepEvent1_2() As String, gStepEvent1_3() As String
+    Dim gDefo設定1 As String = "http://updates.example/webtool/mobRoaAutoWink2_Alert.html" & gキャッシュ対策時間
+    Dim str区切り文字1 As String = "<BR>" & vbLf
+    Dim str区切り文字2 As String = " | "
+    Dim gStopExec As String = CStr(False)
+
+    Private Sub Form1_Disposed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+        Call DesApplication()
+    End Sub
+
+
+    'Applicationオブジェクトの終了メソッドExitは
+    'Windows Messageを介してWindowsに終了を通知する方式なため
+    'すぐには終了せず通知後に処理に戻るため
+    'Exitの後に処理を記述すると動作しているため以下の処理はすべてサブルーチン化しコールバック
+    Private Sub DesApplication()
+        Me.Dispose()
+        Application.Exit()
+    End Sub
+
+    '************************
+    'フォームロード　開始時処理
+    '************************
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+
+        ProgressBar1.Minimum = 1
+        ProgressBar1.Maximum = 100
+        ProgressBar1.Value = 1
+        lbl作業メッセージ.Text = ""
+        lblゲージ.Text = "0%"
+    End Sub
+
+    '**********************************
+    'コード内　長時間処理
+    '　作業メッセージ　プログレスバー進歩表示し値表示
+    '**********************************
+    Public Sub g作業メッセージ(ByVal loValues As Integer, Optional ByVal loMsg As String = "")
+        ProgressBar1.Value = loValues
+        lblゲージ.Text = ProgressBar1.Value & "% "
+        If loMsg <> "" Then lbl作業メッセージ.Text = loMsg
+        Application.DoEvents()
+    End Sub
+
+    Private Sub cmd実行停止_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmd実行停止.Click
+        Dim str1 As String, str2 As String
+        Dim loNum As Integer
+        Dim folderPath As String
+        Dim Targetfolder As String
+
+        If gStopExec = True Then
+            '実行中に押された場合はキャンセル扱い
+        Else
+            gStopExec = True
+            cmd実行停止.Text = "キャンセル"
+
+            str1 = ""
+            Targetfolder = ""
+            Call g作業メッセージ(10, "")
+
+            If gStopExec = False Then GoTo stopEvent
+            '******************************
+            '公開WEBにアクセスしXMLデータをダウンロード
+            '******************************
+            WebBrowser_GetUrl(WebBrowser1, gDefo設定1)
+            Call g作業メッセージ(20, "")
+
+            If gStopExec = False Then GoTo stopEvent
+            'データ取り出し
+            str2 = WebBrowser1.DocumentText
+            Call g作業メッセージ(30, "")
+
+            If gStopExec = False Then GoTo stopEvent
+            'XMLデータ解析
+            Call gStep_Event(gStepEvent1_1, gStepEvent1_2, gStepEvent1_3, str2)
+            Call g作業メッセージ(40, "")
+
+            If gStopExec = False Then GoTo stopEvent
+            'RO実行フォルダ取得
+            folderPath = GetAppPath()
+            If folderPath = "" Then
+                lbl作業メッセージ.Text = "実行フォルダ取得失敗。"
+                GoTo Err1
+            End If
+
+            '警告
+            For loNum = 0 To UBound(gStepEvent1_1)
+                Select Case StrConv(gStepEvent1_1(loNum), vbUpperCase)
+                    Case StrConv("update1", vbUpperCase)
+                        If System.IO.File.Exists(folderPath & "\" & gStepEvent1_2(loNum)) = False Then
+                            If MsgBox("アップデートファイル：" & gStepEvent1_2(loNum) & "が見つかりませんでした。" & vbCrLf & vbCrLf & "ロワツールが同一フォルダにないです。" & vbCrLf & "アップデートを続けますか？", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo) = MsgBoxResult.No Then
+                                lbl作業メッセージ.Text = "アップデートファイル：" & gStepEvent1_2(loNum) & "が見つかりませんでした。"
+                                GoTo Err1
+                            End If
+                        End If
+                End Select
+            Next loNum
+            Call g作業メッセージ(50, "")
+
+            If gStopExec = False Then GoTo stopEvent
+            For loNum = 0 To UBound(gStepEvent1_1)
+                Select Case StrConv(gStepEvent1_1(loNum), vbUpperCase)
+                    Case StrConv("update1", vbUpperCase), StrConv("update2", vbUpperCase)
+                        str1 = "http://updates.example/winktest/" & gStepEvent1_2(loNum)
+                        Targetfolder = folderPath & "\" & gStepEvent1_2(loNum)
+                        If IsPathInFolder(folderPath, Targetfolder) = False Then
+                            lbl作業メッセージ.Text = "アップデートファイル名が不正です：" & gStepEvent1_2(loNum)
+                            GoTo Err1
+                        End If
+
+                        If System.IO.File.Exists(Targetfolder) = True Then
+                            Call gFileDelete(Targetfolder)
+                        End If
+                        My.Computer.Network.DownloadFile(str1, Targetfolder)
+                End Select
+            Next loNum
+            cmdソフトを立ち上げる.Visible = True
+            Call g作業メッセージ(100, "")
+        End If
+
+        '終了時
+normalEvent:
+        cmd実行停止.Text = "実行"
+        gStopExec = False
+        Exit Sub
+
+        'キャンセルボタンが押されたとき
+stopEvent:
+        lbl作業メッセージ.Text = "キャンセルボタンが押されました。" & vbCrLf & lbl作業メッセージ.Text
+        GoTo normalEvent
+
+        'エラーが発生したとき
+err1:
+        lbl作業メッセージ.Text = "エラー終了しました。" & vbCrLf & lbl作業メッセージ.Text
+        GoTo normalEvent
+
+    End Sub
+
+    '================================================================
+    '　オブジェクトWebBrowserに対し、Url情報を設定しWEBページ表示
+    '================================================================
+    Private Sub WebBrowser_GetUrl(ByVal objBufObject As Object, ByVal strUrlstring As String)
+        Call gSettimer_Stert()
+        '******************************
+        '先に新しい画面を読み込み
+        If IsNothing(objBufObject.url) Then
+            objBufObject.Navigate(strUrlstring)
+        ElseIf objBufObject.Url.AbsoluteUri = strUrlstring Then
+            objBufObject.Navigate(strUrlstring)
+        Else
+            objBufObject.Navigate(strUrlstring)
+        End If
+
+        'データが読み込まれるまで待つ
+        Do While objBufObject.ReadyState <> WebBrowserReadyState.Complete _
+                        OrElse objBufObject.IsBusy
+            Application.DoEvents()
+        Loop
+        Call gSettimer_check()
+    End Sub
+    '================================================================
+    '　timerを利用し処理停止
+    '　タイマー設定は６０秒
+    '================================================================
+    Private Sub gSettimer_Stert()
+        loOldGetHTMLTime = gGetHtmlTime
+        loOldGetTime = Now
+    End Sub
+    Private Sub gSettimer_check()
+        Do While loOldGetHTMLTime = gGetHtmlTime And DateAdd(DateInterval.Second, 60, loOldGetTime) >= Now '60秒処理停止
+            Application.DoEvents()
+        Loop
+    End Sub
+    '================================================================
+    '　読み込み完了時刻を記録
+    '================================================================
+    Private Sub WebBrowser1_DocumentCompleted(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles WebBrowser1.DocumentCompleted
+        gGetHtmlTime = Now
+    End Sub
+
+    '================================================================
+    '　指定パスがフォルダ配下にあるか確認
+    '================================================================
+    Private Function IsPathInFolder(ByVal baseFolder As String, ByVal targetPath As String) As Boolean
+        Try
+            Dim loBase As String = Path.GetFullPath(baseFolder).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
+            Dim loTarget As String = Path.GetFullPath(targetPath)
+            Return loTarget.StartsWith(loBase, StringComparison.OrdinalIgnoreCase)
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    Private Sub cmd閉じる_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmd閉じる.Click
+        Call Close()
+    End Sub
+
+    '= == == == == == == == == == == == == == == == == == == == == == == == == == == == == =
+    '   WEBからXMLにてデータを取り出しWebBrowserから文字列抽出
+    '= == == == == == == == == == == == == == == == == == == == == == == == == == == == == =
+    Private Sub gStep_Event(ByRef bufSE1() As String, ByRef bufSE2() As String, ByRef bufSE3() As String, ByVal strBuf_String As String)
+        Dim loCount_01 As Integer
+
+        bufSE1 = Nothing
+        bufSE2 = Nothing
+        bufSE3 = Nothing
+
+        ReDim bufSE1(0)
+        ReDim bufSE2(0)
+        ReDim bufSE3(0)
+
+        Do While strBuf_String.Length <> 0
+            ReDim Preserve bufSE1(loCount_01), bufSE2(loCount_01), bufSE3(loCount_01) '決定されているインデックス数を書き換えず領域をコピー
+            'str文字列にて区切り文字の位置を取得し処理
+            Dim i_Struio As Integer = InStr(StrConv(strBuf_String, vbUpperCase), str区切り文字2, CompareMethod.Binary)
+            bufSE1(loCount_01) = Mid(strBuf_String, 1, i_Struio - 1)
+            strBuf_String = Mid(strBuf_String, i_Struio + str区切り文字2.Length)
+            i_Struio = InStr(StrConv(strBuf_String, vbUpperCase), str区切り文字2, CompareMethod.Binary)
+            bufSE2(loCount_01) = Mid(strBuf_String, 1, i_Struio - 1)
+            strBuf_String = Mid(strBuf_String, i_Struio + str区切り文字2.Length)
+            i_Struio = InStr(StrConv(strBuf_String, vbUpperCase), str区切り文字1, CompareMethod.Binary)
+            bufSE3(loCount_01) = Mid(strBuf_String, 1, i_Struio - 1)
+            strBuf_String = Mid(strBuf_String, i_Struio + str区切り文字1.Length)
+            loCount_01 = loCount_01 + 1
+        Loop
+
+    End Sub
+
+    Private Sub cmdソフトを立ち上げる_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdソフトを立ち上げる.Click
+        On Error GoTo err1
+        Dim tmpstr1 As String
+        tmpstr1 = GetAppPath()
+        tmpstr1 = tmpstr1 & "\RoaAutoWink.exe"
+        If File.Exists(tmpstr1) = True Then
+            Call Shell(tmpstr1 & "", vbNormalFocus)
+            Close()
+            Exit Sub
+        Else
+            MsgBox("RoaAutoWink.exe が見つかりません。開くのに失敗しました。", MsgBoxStyle.Information)
+            Exit Sub
+        End If
+err1:
+        MsgBox("RoaAutoWink.exe を開くのに失敗しました。", MsgBoxStyle.Information)
+    End Sub
+End Class
