@@ -23,7 +23,7 @@ Public Class Form1
     'すぐには終了せず通知後に処理に戻るため
     'Exitの後に処理を記述すると動作しているため以下の処理はすべてサブルーチン化しコールバック
     Private Sub DesApplication()
-        Me.Dispose()
+        If Not IsDisposed Then Me.Dispose()
         Application.Exit()
     End Sub
 
