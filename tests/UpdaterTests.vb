@@ -12,6 +12,7 @@ Public Class StandIns
     Implements IDisposable
 
     Public ReadOnly Www As String = Path.Combine(Sources(), "..", "stubs", "UpdateServer", "www")
+    Public ReadOnly List As String = File.ReadAllText(Path.Combine(Www, "webtool", "mobRoaAutoWink2_Alert.html"))
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "RoaUpdate.Tests." & Guid.NewGuid().ToString("N"))
     Private ReadOnly Server As Process
 
@@ -56,7 +57,7 @@ Public Class UpdaterTests
         For Each file In Directory.GetFiles(Folder, "RoaAutoWink.*")
             IO.File.Delete(file)
         Next
-        Serve(IO.File.ReadAllText(Path.Combine(standIns.Www, "webtool", "mobRoaAutoWink2_Alert.html")))
+        Serve(standIns.List)
     End Sub
 
     <Fact>
@@ -122,7 +123,7 @@ Public Class UpdaterTests
         Assert.Equal("エラー終了しました。" & vbCrLf & "アップデートファイル名が不正です：..\x.txt", OnUi(form, Function() form.lbl作業メッセージ.Text))
         Assert.False(IO.File.Exists(Path.Combine(Folder, "..", "x.txt")))
 
-        Serve(IO.File.ReadAllText(Path.Combine(StandIns.Www, "webtool", "mobRoaAutoWink2_Alert.html")))
+        Serve(StandIns.List)
         Click(form.cmd実行停止)
         Answer(NextBox(), False)
         Finished(form)

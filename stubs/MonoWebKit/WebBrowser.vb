@@ -54,7 +54,6 @@ Namespace Mono.WebKit
             End If
             Dim c = CType(msg, IMethodCallMessage)
             Dim result As Object = Nothing
-            Dim returnType = CType(c.MethodBase, Reflection.MethodInfo).ReturnType
             Select Case c.MethodName
                 Case "Load"
                     result = True
@@ -75,8 +74,9 @@ Namespace Mono.WebKit
                         Root.Handlers(c.MethodName.Substring(4)) = [Delegate].Combine(Root.Handler(c.MethodName.Substring(4)), CType(c.GetArg(0), [Delegate]))
                     ElseIf c.MethodName.StartsWith("remove_") Then
                         Root.Handlers(c.MethodName.Substring(7)) = [Delegate].Remove(Root.Handler(c.MethodName.Substring(7)), CType(c.GetArg(0), [Delegate]))
-                    ElseIf returnType.IsValueType AndAlso returnType IsNot GetType(Void) Then
-                        result = Activator.CreateInstance(returnType)
+                    Else
+                        Dim returnType = CType(c.MethodBase, Reflection.MethodInfo).ReturnType
+                        If returnType.IsValueType AndAlso returnType IsNot GetType(Void) Then result = Activator.CreateInstance(returnType)
                     End If
             End Select
             Return New ReturnMessage(result, Nothing, 0, c.LogicalCallContext, c)

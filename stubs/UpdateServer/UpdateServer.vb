@@ -22,8 +22,9 @@ Module UpdateServer
                 Do While reader.ReadLine() <> ""
                 Loop
                 Dim file = Path.Combine(root, Uri.UnescapeDataString(New Uri(New Uri("http://updates.example/"), target).AbsolutePath.TrimStart("/"c)))
-                Dim body = If(IO.File.Exists(file), IO.File.ReadAllBytes(file), Encoding.ASCII.GetBytes("Not Found"))
-                Dim head = Encoding.ASCII.GetBytes(If(IO.File.Exists(file), "HTTP/1.1 200 OK", "HTTP/1.1 404 Not Found") &
+                Dim found = IO.File.Exists(file)
+                Dim body = If(found, IO.File.ReadAllBytes(file), Encoding.ASCII.GetBytes("Not Found"))
+                Dim head = Encoding.ASCII.GetBytes(If(found, "HTTP/1.1 200 OK", "HTTP/1.1 404 Not Found") &
                     vbCrLf & "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
                 stream.Write(head, 0, head.Length)
                 stream.Write(body, 0, body.Length)
