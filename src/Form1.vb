@@ -217,16 +217,20 @@ err1:
         ReDim bufSE2(0)
         ReDim bufSE3(0)
 
+        strBuf_String = strBuf_String.Replace(vbCrLf, vbLf) '改行コードCRLFは区切り文字1に揃える
         Do While strBuf_String.Length <> 0
             ReDim Preserve bufSE1(loCount_01), bufSE2(loCount_01), bufSE3(loCount_01) '決定されているインデックス数を書き換えず領域をコピー
             'str文字列にて区切り文字の位置を取得し処理
             Dim i_Struio As Integer = InStr(StrConv(strBuf_String, vbUpperCase), str区切り文字2, CompareMethod.Binary)
+            If i_Struio = 0 Then i_Struio = strBuf_String.Length + 1 '区切り文字がなければ残りすべて
             bufSE1(loCount_01) = Mid(strBuf_String, 1, i_Struio - 1)
             strBuf_String = Mid(strBuf_String, i_Struio + str区切り文字2.Length)
             i_Struio = InStr(StrConv(strBuf_String, vbUpperCase), str区切り文字2, CompareMethod.Binary)
+            If i_Struio = 0 Then i_Struio = strBuf_String.Length + 1 '区切り文字がなければ残りすべて
             bufSE2(loCount_01) = Mid(strBuf_String, 1, i_Struio - 1)
             strBuf_String = Mid(strBuf_String, i_Struio + str区切り文字2.Length)
             i_Struio = InStr(StrConv(strBuf_String, vbUpperCase), str区切り文字1, CompareMethod.Binary)
+            If i_Struio = 0 Then i_Struio = strBuf_String.Length + 1 '区切り文字がなければ残りすべて
             bufSE3(loCount_01) = Mid(strBuf_String, 1, i_Struio - 1)
             strBuf_String = Mid(strBuf_String, i_Struio + str区切り文字1.Length)
             loCount_01 = loCount_01 + 1

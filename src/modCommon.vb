@@ -50,6 +50,7 @@ Module modCommon
 
         Exit Sub
 Err:
+        MessageBox.Show(Err.Description)
 
     End Sub
 

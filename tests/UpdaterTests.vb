@@ -108,6 +108,13 @@ Public Class UpdaterTests
             Assert.Equal(IO.File.ReadAllBytes(Path.Combine(StandIns.Root, "winktest", name)), IO.File.ReadAllBytes(Path.Combine(Folder, name)))
         Next
 
+        ' The list may come with CRLF line ends and a line break after its last line.
+        IO.File.Delete(Path.Combine(Folder, "RoaAutoWink.dat"))
+        Serve(StandIns.List.Replace(vbLf, vbCrLf) & vbCrLf)
+        Click(form.cmd実行停止)
+        Finished(form)
+        Assert.True(IO.File.Exists(Path.Combine(Folder, "RoaAutoWink.dat")))
+
         Click(form.cmdソフトを立ち上げる)
         Assert.True(WaitFor(Function() Ended.IsSet), "the updater did not close")
         Assert.True(WaitFor(Function() IO.File.Exists(Path.Combine(Folder, "RoaAutoWink.log"))), "the tool was not started")
