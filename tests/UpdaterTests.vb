@@ -158,8 +158,9 @@ Public Class UpdaterTests
         Dim form = Shown()
         Click(form.cmd実行停止)
         Finished(form)
-        Click(form.cmdソフトを立ち上げる)
+        Dim launch = Click(form.cmdソフトを立ち上げる)
         Assert.Equal("RoaAutoWink.exe が見つかりません。開くのに失敗しました。", Answer(NextBox(), True))
+        Assert.True(WaitFor(Function() launch.IsCompleted), "the message box did not return")
         Assert.True(OnUi(form, Function() form.Visible))
         Close(form)
     End Sub
@@ -195,16 +196,16 @@ Public Class UpdaterTests
     End Function
 
     ' Presses a button as a click does: the handler runs on the form's own thread, and what it throws
-    ' is an exception on that thread.
-    Private Shared Sub Click(ByVal button As Button)
-        button.BeginInvoke(New MethodInvoker(Sub()
-                                                 Try
-                                                     button.PerformClick()
-                                                 Catch ex As Exception
-                                                     Errors.Enqueue(ex)
-                                                 End Try
-                                             End Sub))
-    End Sub
+    ' is an exception on that thread. The result tells when the handler has returned.
+    Private Shared Function Click(ByVal button As Button) As IAsyncResult
+        Return button.BeginInvoke(New MethodInvoker(Sub()
+                                                        Try
+                                                            button.PerformClick()
+                                                        Catch ex As Exception
+                                                            Errors.Enqueue(ex)
+                                                        End Try
+                                                    End Sub))
+    End Function
 
     Private Sub Close(ByVal form As Form1)
         Click(form.cmd閉じる)
