@@ -6,12 +6,12 @@ Public Class Form1
     Dim loOldGetTime
     Dim gキャッシュ対策時間 = "?dummy=" & Format(Now, "yyyyMMddhhmmss")
 
-    Dim gStepNo1_0 As String = CStr(0)
+    Dim gStepNo1_0 As String = "0"
     Dim gStepEvent1_1() As String, gStepEvent1_2() As String, gStepEvent1_3() As String
     Dim gDefo設定1 As String = "http://updates.example/webtool/mobRoaAutoWink2_Alert.html" & gキャッシュ対策時間
     Dim str区切り文字1 As String = "<BR>" & vbLf
     Dim str区切り文字2 As String = " | "
-    Dim gStopExec As String = CStr(False)
+    Dim gStopExec As Boolean = False
 
     Private Sub Form1_Disposed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
         Call DesApplication()
@@ -244,7 +244,7 @@ err1:
         tmpstr1 = GetAppPath()
         tmpstr1 = tmpstr1 & "\RoaAutoWink.exe"
         If File.Exists(tmpstr1) = True Then
-            Call Shell(tmpstr1 & "", vbNormalFocus)
+            Call Shell(tmpstr1, vbNormalFocus)
             Close()
             Exit Sub
         Else

@@ -18,7 +18,7 @@ Module modCommon
         'コマンドライン引数用
         p = 0
         For Each loargs1 In CmdArgs
-            gArgs(p) = loargs1.ToString()
+            gArgs(p) = loargs1
             p = p + 1
             If p >= UBound(gArgs) + 1 Then Exit For
         Next
