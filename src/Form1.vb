@@ -7,10 +7,10 @@ Public Class Form1
     Dim gキャッシュ対策時間 = "?dummy=" & Format(Now, "yyyyMMddhhmmss")
 
     Dim gStepNo1_0 As String = "0"
-    Dim gStepEvent1_1() As String, gStepEvent1_2() As String, gStepEvent1_3() As String
+    Dim g更新種別() As String, g更新ファイル名() As String, g更新備考() As String
     Dim gDefo設定1 As String = "http://updates.example/webtool/mobRoaAutoWink2_Alert.html" & gキャッシュ対策時間
-    Dim str区切り文字1 As String = "<BR>" & vbLf
-    Dim str区切り文字2 As String = " | "
+    Dim str行区切り文字 As String = "<BR>" & vbLf
+    Dim str項目区切り文字 As String = " | "
     Dim gStopExec As Boolean = False
 
     Private Sub Form1_Disposed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
@@ -80,7 +80,7 @@ Public Class Form1
 
             If gStopExec = False Then GoTo stopEvent
             'XMLデータ解析
-            Call gStep_Event(gStepEvent1_1, gStepEvent1_2, gStepEvent1_3, str2)
+            Call gStep_Event(g更新種別, g更新ファイル名, g更新備考, str2)
             Call g作業メッセージ(40, "")
 
             If gStopExec = False Then GoTo stopEvent
@@ -92,12 +92,12 @@ Public Class Form1
             End If
 
             '警告
-            For loNum = 0 To UBound(gStepEvent1_1)
-                Select Case StrConv(gStepEvent1_1(loNum), vbUpperCase)
+            For loNum = 0 To UBound(g更新種別)
+                Select Case StrConv(g更新種別(loNum), vbUpperCase)
                     Case StrConv("update1", vbUpperCase)
-                        If System.IO.File.Exists(folderPath & "\" & gStepEvent1_2(loNum)) = False Then
-                            If MsgBox("アップデートファイル：" & gStepEvent1_2(loNum) & "が見つかりませんでした。" & vbCrLf & vbCrLf & "ロワツールが同一フォルダにないです。" & vbCrLf & "アップデートを続けますか？", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo) = MsgBoxResult.No Then
-                                lbl作業メッセージ.Text = "アップデートファイル：" & gStepEvent1_2(loNum) & "が見つかりませんでした。"
+                        If System.IO.File.Exists(folderPath & "\" & g更新ファイル名(loNum)) = False Then
+                            If MsgBox("アップデートファイル：" & g更新ファイル名(loNum) & "が見つかりませんでした。" & vbCrLf & vbCrLf & "ロワツールが同一フォルダにないです。" & vbCrLf & "アップデートを続けますか？", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo) = MsgBoxResult.No Then
+                                lbl作業メッセージ.Text = "アップデートファイル：" & g更新ファイル名(loNum) & "が見つかりませんでした。"
                                 GoTo Err1
                             End If
                         End If
@@ -106,13 +106,13 @@ Public Class Form1
             Call g作業メッセージ(50, "")
 
             If gStopExec = False Then GoTo stopEvent
-            For loNum = 0 To UBound(gStepEvent1_1)
-                Select Case StrConv(gStepEvent1_1(loNum), vbUpperCase)
+            For loNum = 0 To UBound(g更新種別)
+                Select Case StrConv(g更新種別(loNum), vbUpperCase)
                     Case StrConv("update1", vbUpperCase), StrConv("update2", vbUpperCase)
-                        str1 = "http://updates.example/winktest/" & gStepEvent1_2(loNum)
-                        Targetfolder = folderPath & "\" & gStepEvent1_2(loNum)
+                        str1 = "http://updates.example/winktest/" & g更新ファイル名(loNum)
+                        Targetfolder = folderPath & "\" & g更新ファイル名(loNum)
                         If IsPathInFolder(folderPath, Targetfolder) = False Then
-                            lbl作業メッセージ.Text = "アップデートファイル名が不正です：" & gStepEvent1_2(loNum)
+                            lbl作業メッセージ.Text = "アップデートファイル名が不正です：" & g更新ファイル名(loNum)
                             GoTo Err1
                         End If
 
@@ -206,34 +206,34 @@ err1:
     '= == == == == == == == == == == == == == == == == == == == == == == == == == == == == =
     '   WEBからXMLにてデータを取り出しWebBrowserから文字列抽出
     '= == == == == == == == == == == == == == == == == == == == == == == == == == == == == =
-    Private Sub gStep_Event(ByRef bufSE1() As String, ByRef bufSE2() As String, ByRef bufSE3() As String, ByVal strBuf_String As String)
-        Dim loCount_01 As Integer
+    Private Sub gStep_Event(ByRef buf種別() As String, ByRef bufファイル名() As String, ByRef buf備考() As String, ByVal strBuf_String As String)
+        Dim loCount As Integer
 
-        bufSE1 = Nothing
-        bufSE2 = Nothing
-        bufSE3 = Nothing
+        buf種別 = Nothing
+        bufファイル名 = Nothing
+        buf備考 = Nothing
 
-        ReDim bufSE1(0)
-        ReDim bufSE2(0)
-        ReDim bufSE3(0)
+        ReDim buf種別(0)
+        ReDim bufファイル名(0)
+        ReDim buf備考(0)
 
-        strBuf_String = strBuf_String.Replace(vbCrLf, vbLf) '改行コードCRLFは区切り文字1に揃える
+        strBuf_String = strBuf_String.Replace(vbCrLf, vbLf) '改行コードCRLFは行区切り文字に揃える
         Do While strBuf_String.Length <> 0
-            ReDim Preserve bufSE1(loCount_01), bufSE2(loCount_01), bufSE3(loCount_01) '決定されているインデックス数を書き換えず領域をコピー
+            ReDim Preserve buf種別(loCount), bufファイル名(loCount), buf備考(loCount) '決定されているインデックス数を書き換えず領域をコピー
             'str文字列にて区切り文字の位置を取得し処理
-            Dim i_Struio As Integer = InStr(StrConv(strBuf_String, vbUpperCase), str区切り文字2, CompareMethod.Binary)
-            If i_Struio = 0 Then i_Struio = strBuf_String.Length + 1 '区切り文字がなければ残りすべて
-            bufSE1(loCount_01) = Mid(strBuf_String, 1, i_Struio - 1)
-            strBuf_String = Mid(strBuf_String, i_Struio + str区切り文字2.Length)
-            i_Struio = InStr(StrConv(strBuf_String, vbUpperCase), str区切り文字2, CompareMethod.Binary)
-            If i_Struio = 0 Then i_Struio = strBuf_String.Length + 1 '区切り文字がなければ残りすべて
-            bufSE2(loCount_01) = Mid(strBuf_String, 1, i_Struio - 1)
-            strBuf_String = Mid(strBuf_String, i_Struio + str区切り文字2.Length)
-            i_Struio = InStr(StrConv(strBuf_String, vbUpperCase), str区切り文字1, CompareMethod.Binary)
-            If i_Struio = 0 Then i_Struio = strBuf_String.Length + 1 '区切り文字がなければ残りすべて
-            bufSE3(loCount_01) = Mid(strBuf_String, 1, i_Struio - 1)
-            strBuf_String = Mid(strBuf_String, i_Struio + str区切り文字1.Length)
-            loCount_01 = loCount_01 + 1
+            Dim lo区切り位置 As Integer = InStr(StrConv(strBuf_String, vbUpperCase), str項目区切り文字, CompareMethod.Binary)
+            If lo区切り位置 = 0 Then lo区切り位置 = strBuf_String.Length + 1 '区切り文字がなければ残りすべて
+            buf種別(loCount) = Mid(strBuf_String, 1, lo区切り位置 - 1)
+            strBuf_String = Mid(strBuf_String, lo区切り位置 + str項目区切り文字.Length)
+            lo区切り位置 = InStr(StrConv(strBuf_String, vbUpperCase), str項目区切り文字, CompareMethod.Binary)
+            If lo区切り位置 = 0 Then lo区切り位置 = strBuf_String.Length + 1 '区切り文字がなければ残りすべて
+            bufファイル名(loCount) = Mid(strBuf_String, 1, lo区切り位置 - 1)
+            strBuf_String = Mid(strBuf_String, lo区切り位置 + str項目区切り文字.Length)
+            lo区切り位置 = InStr(StrConv(strBuf_String, vbUpperCase), str行区切り文字, CompareMethod.Binary)
+            If lo区切り位置 = 0 Then lo区切り位置 = strBuf_String.Length + 1 '区切り文字がなければ残りすべて
+            buf備考(loCount) = Mid(strBuf_String, 1, lo区切り位置 - 1)
+            strBuf_String = Mid(strBuf_String, lo区切り位置 + str行区切り文字.Length)
+            loCount = loCount + 1
         Loop
 
     End Sub
