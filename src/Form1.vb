@@ -51,10 +51,10 @@ Public Class Form1
     End Sub
 
     Private Sub cmd実行停止_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmd実行停止.Click
-        Dim str1 As String, str2 As String
+        Dim strFileUrl As String, strListText As String
         Dim loNum As Integer
         Dim folderPath As String
-        Dim Targetfolder As String
+        Dim targetPath As String
 
         If gStopExec = True Then
             '実行中に押された場合はキャンセル扱い
@@ -62,8 +62,8 @@ Public Class Form1
             gStopExec = True
             cmd実行停止.Text = "キャンセル"
 
-            str1 = ""
-            Targetfolder = ""
+            strFileUrl = ""
+            targetPath = ""
             Call g作業メッセージ(10, "")
 
             If gStopExec = False Then GoTo stopEvent
@@ -75,12 +75,12 @@ Public Class Form1
 
             If gStopExec = False Then GoTo stopEvent
             'データ取り出し
-            str2 = WebBrowser1.DocumentText
+            strListText = WebBrowser1.DocumentText
             Call g作業メッセージ(30, "")
 
             If gStopExec = False Then GoTo stopEvent
             'XMLデータ解析
-            Call gStep_Event(g更新種別, g更新ファイル名, g更新備考, str2)
+            Call gStep_Event(g更新種別, g更新ファイル名, g更新備考, strListText)
             Call g作業メッセージ(40, "")
 
             If gStopExec = False Then GoTo stopEvent
@@ -109,17 +109,17 @@ Public Class Form1
             For loNum = 0 To UBound(g更新種別)
                 Select Case StrConv(g更新種別(loNum), vbUpperCase)
                     Case StrConv("update1", vbUpperCase), StrConv("update2", vbUpperCase)
-                        str1 = "http://updates.example/winktest/" & g更新ファイル名(loNum)
-                        Targetfolder = folderPath & "\" & g更新ファイル名(loNum)
-                        If IsPathInFolder(folderPath, Targetfolder) = False Then
+                        strFileUrl = "http://updates.example/winktest/" & g更新ファイル名(loNum)
+                        targetPath = folderPath & "\" & g更新ファイル名(loNum)
+                        If IsPathInFolder(folderPath, targetPath) = False Then
                             lbl作業メッセージ.Text = "アップデートファイル名が不正です：" & g更新ファイル名(loNum)
                             GoTo Err1
                         End If
 
-                        If System.IO.File.Exists(Targetfolder) = True Then
-                            Call gFileDelete(Targetfolder)
+                        If System.IO.File.Exists(targetPath) = True Then
+                            Call gFileDelete(targetPath)
                         End If
-                        My.Computer.Network.DownloadFile(str1, Targetfolder)
+                        My.Computer.Network.DownloadFile(strFileUrl, targetPath)
                 End Select
             Next loNum
             cmdソフトを立ち上げる.Visible = True
@@ -240,11 +240,11 @@ err1:
 
     Private Sub cmdソフトを立ち上げる_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdソフトを立ち上げる.Click
         On Error GoTo err1
-        Dim tmpstr1 As String
-        tmpstr1 = GetAppPath()
-        tmpstr1 = tmpstr1 & "\RoaAutoWink.exe"
-        If File.Exists(tmpstr1) = True Then
-            Call Shell(tmpstr1, vbNormalFocus)
+        Dim strExePath As String
+        strExePath = GetAppPath()
+        strExePath = strExePath & "\RoaAutoWink.exe"
+        If File.Exists(strExePath) = True Then
+            Call Shell(strExePath, vbNormalFocus)
             Close()
             Exit Sub
         Else
